@@ -398,7 +398,7 @@ Public Class Form1
         Dim ans As MsgBoxResult
         ans = MsgBox("Are you sure you want to cancel?", MsgBoxStyle.YesNo + MsgBoxStyle.Question, "Confirm Cancel")
         If ans = MsgBoxResult.Yes Then
-            Application.Exit()
+            End
         End If
     End Sub
 
