@@ -11,37 +11,28 @@ Public Class WebFileDownloader
 
     ' DownloadFileWithProgress
     Public Sub DownloadFileWithProgress(ByVal URL As String, ByVal Location As String)
-        Dim wrWebRequest As WebRequest
-        Dim response As WebResponse = Nothing
-        Dim destinationFile As FileStream = Nothing
-
         Try
-            wrWebRequest = WebRequest.Create(URL)
-            response = wrWebRequest.GetResponse()
-            RaiseEvent FileDownloadSizeObtained(response.ContentLength)
+            Using response As WebResponse = WebRequest.Create(URL).GetResponse()
+                RaiseEvent FileDownloadSizeObtained(response.ContentLength)
 
-            Dim sChunks As Stream = response.GetResponseStream()
-            destinationFile = New FileStream(Location, FileMode.Create, FileAccess.Write)
+                Using sChunks As Stream = response.GetResponseStream(), _
+                      destinationFile As New FileStream(Location, FileMode.Create, FileAccess.Write)
+                    Dim buff(4096) As Byte
+                    Dim bytes_read As Int32
+                    Dim total_read As Long = 0
 
-            Dim buff(4096) As Byte
-            Dim bytes_read As Int32
-            Dim total_read As Long = 0
-
-            bytes_read = sChunks.Read(buff, 0, 4096)
-            While bytes_read > 0
-                destinationFile.Write(buff, 0, bytes_read)
-                total_read += bytes_read
-                RaiseEvent AmountDownloadedChanged(total_read)
-                bytes_read = sChunks.Read(buff, 0, 4096)
-            End While
-
-            destinationFile.Close()
-            response.Close()
+                    bytes_read = sChunks.Read(buff, 0, 4096)
+                    While bytes_read > 0
+                        destinationFile.Write(buff, 0, bytes_read)
+                        total_read += bytes_read
+                        RaiseEvent AmountDownloadedChanged(total_read)
+                        bytes_read = sChunks.Read(buff, 0, 4096)
+                    End While
+                End Using
+            End Using
             RaiseEvent FileDownloadComplete()
 
         Catch ex As Exception
-            If Not destinationFile Is Nothing Then destinationFile.Close()
-            If Not response Is Nothing Then response.Close()
             RaiseEvent FileDownloadFailed(ex)
         End Try
     End Sub
