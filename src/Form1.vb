@@ -159,7 +159,13 @@ Public Class Form1
         _Downloader.DownloadFileWithProgress(DownloadFrom, CONST_EXTRACTPATH & GetFileNameFromURL(DownloadFrom))
 
         Me.Status("Unzipping Update " & CStr(p_UpdateNo) & "...")
-        Me.ExtractArchiveNoFolders(CONST_EXTRACTPATH & CStr(p_UpdateNo) & "-upgrade.zip", CONST_EXTRACTPATH & CStr(p_UpdateNo) & "-upgrade")
+        Try
+            Me.ExtractArchiveNoFolders(CONST_EXTRACTPATH & CStr(p_UpdateNo) & "-upgrade.zip", CONST_EXTRACTPATH & CStr(p_UpdateNo) & "-upgrade")
+        Catch ex As Exception
+            MsgBox("Error Unzipping Update " & CStr(p_UpdateNo) & vbCrLf & vbCrLf & ex.Message, 48, "Error")
+            If Me.FolderExists(CONST_EXTRACTPATH & CStr(p_UpdateNo) & "-upgrade") Then Directory.Delete(CONST_EXTRACTPATH & CStr(p_UpdateNo) & "-upgrade", True)
+            Exit Sub
+        End Try
 
         Me.Status("Removing zip file...")
         File.Delete(CONST_EXTRACTPATH & CStr(p_UpdateNo) & "-upgrade.zip")
@@ -197,57 +203,55 @@ Public Class Form1
 
         zipInFile = New ZipInputStream(New FileStream(zipFilename, FileMode.Open, FileAccess.Read))
 
-        '***look at the first entry in the archive
-        zipEntry = zipInFile.GetNextEntry
+        Try
+            '***look at the first entry in the archive
+            zipEntry = zipInFile.GetNextEntry
 
-        System.IO.Directory.CreateDirectory(ExtractDir)
+            System.IO.Directory.CreateDirectory(ExtractDir)
 
-        '***keep going while there's a entry to look at
-        Do Until zipEntry Is Nothing
-            If zipEntry.IsDirectory Then
-                System.IO.Directory.CreateDirectory(ExtractDir & "\" & zipEntry.Name)
-            Else
-                'If the output directory doesn't exist then create it
-                If System.IO.Directory.Exists(ExtractDir & "\" & System.IO.Path.GetDirectoryName(zipEntry.Name)) = False Then
-                    System.IO.Directory.CreateDirectory(ExtractDir & "\" & System.IO.Path.GetDirectoryName(zipEntry.Name))
+            '***keep going while there's a entry to look at
+            Do Until zipEntry Is Nothing
+                If zipEntry.IsDirectory Then
+                    System.IO.Directory.CreateDirectory(ExtractDir & "\" & zipEntry.Name)
+                Else
+                    'If the output directory doesn't exist then create it
+                    If System.IO.Directory.Exists(ExtractDir & "\" & System.IO.Path.GetDirectoryName(zipEntry.Name)) = False Then
+                        System.IO.Directory.CreateDirectory(ExtractDir & "\" & System.IO.Path.GetDirectoryName(zipEntry.Name))
+                    End If
+
+                    '***setup the files
+                    destinationFile = New System.IO.FileStream(ExtractDir & "\" & zipEntry.Name, System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.Write)
+
+                    Dim buff(4096) As Byte
+                    Dim bytes_read As Int32
+
+                    '***start reading the buffer with some arbitrary size
+                    bytes_read = zipInFile.Read(buff, 0, 4096)
+                    While bytes_read > 0
+                        '***write the buffer to the filestream
+                        destinationFile.Write(buff, 0, bytes_read)
+                        '***read the file until there is no more!
+                        bytes_read = zipInFile.Read(buff, 0, 4096)
+                    End While
+
+                    '***release the resources
+                    destinationFile.Close()
                 End If
 
-                '***setup the files
-                destinationFile = New System.IO.FileStream(ExtractDir & "\" & zipEntry.Name, System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.Write)
-
-                Dim buff(4096) As Byte
-                Dim bytes_read As Int32
-
-                '***start reading the buffer with some arbitrary size
-                bytes_read = zipInFile.Read(buff, 0, 4096)
-                While bytes_read > 0
-                    '***write the buffer to the filestream
-                    destinationFile.Write(buff, 0, bytes_read)
-                    '***read the file until there is no more!
-                    bytes_read = zipInFile.Read(buff, 0, 4096)
-                End While
-
-                '***release the resources
-                destinationFile.Close()
-            End If
-
-            Try
                 '***read the next file!
                 zipEntry = zipInFile.GetNextEntry
-            Catch ex As System.Exception
-                zipEntry = Nothing
-            End Try
-        Loop
+            Loop
+        Finally
+            '***release the zip input stream resources
+            If Not zipInFile Is Nothing Then
+                zipInFile.Close()
+            End If
 
-        '***release the zip input stream resources
-        If Not zipInFile Is Nothing Then
-            zipInFile.Close()
-        End If
-
-        '***release the resources
-        If Not destinationFile Is Nothing Then
-            destinationFile.Close()
-        End If
+            '***release the resources
+            If Not destinationFile Is Nothing Then
+                destinationFile.Close()
+            End If
+        End Try
 
     End Sub
 
@@ -264,53 +268,51 @@ Public Class Form1
 
         zipInFile = New ZipInputStream(New FileStream(zipFilename, FileMode.Open, FileAccess.Read))
 
-        '***look at the first entry in the archive
-        zipEntry = zipInFile.GetNextEntry
-        System.IO.Directory.CreateDirectory(ExtractDir)
+        Try
+            '***look at the first entry in the archive
+            zipEntry = zipInFile.GetNextEntry
+            System.IO.Directory.CreateDirectory(ExtractDir)
 
-        '***keep going while there's a entry to look at
-        Do Until zipEntry Is Nothing
-            If zipEntry.IsDirectory = False Then
-                sFileName = zipEntry.Name
-                If sFileName.IndexOf("/") <> -1 Then
-                    sFileName = sFileName.Substring(sFileName.LastIndexOf("/") + 1)
-                End If
-                '***setup the files
-                destinationFile = New System.IO.FileStream(ExtractDir & "\" & sFileName, System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.Write)
+            '***keep going while there's a entry to look at
+            Do Until zipEntry Is Nothing
+                If zipEntry.IsDirectory = False Then
+                    sFileName = zipEntry.Name
+                    If sFileName.IndexOf("/") <> -1 Then
+                        sFileName = sFileName.Substring(sFileName.LastIndexOf("/") + 1)
+                    End If
+                    '***setup the files
+                    destinationFile = New System.IO.FileStream(ExtractDir & "\" & sFileName, System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.Write)
 
-                Dim buff(4096) As Byte
-                Dim bytes_read As Int32
+                    Dim buff(4096) As Byte
+                    Dim bytes_read As Int32
 
-                '***start reading the buffer with some arbitrary size
-                bytes_read = zipInFile.Read(buff, 0, 4096)
-                While bytes_read > 0
-                    '***write the buffer to the filestream
-                    destinationFile.Write(buff, 0, bytes_read)
-                    '***read the file until there is no more!
+                    '***start reading the buffer with some arbitrary size
                     bytes_read = zipInFile.Read(buff, 0, 4096)
-                End While
+                    While bytes_read > 0
+                        '***write the buffer to the filestream
+                        destinationFile.Write(buff, 0, bytes_read)
+                        '***read the file until there is no more!
+                        bytes_read = zipInFile.Read(buff, 0, 4096)
+                    End While
 
-                '***release the resources
-                destinationFile.Close()
-            End If
+                    '***release the resources
+                    destinationFile.Close()
+                End If
 
-            Try
                 '***read the next file!
                 zipEntry = zipInFile.GetNextEntry
-            Catch ex As System.Exception
-                zipEntry = Nothing
-            End Try
-        Loop
+            Loop
+        Finally
+            '***release the zip input stream resources
+            If Not zipInFile Is Nothing Then
+                zipInFile.Close()
+            End If
 
-        '***release the zip input stream resources
-        If Not zipInFile Is Nothing Then
-            zipInFile.Close()
-        End If
-
-        '***release the resources
-        If Not destinationFile Is Nothing Then
-            destinationFile.Close()
-        End If
+            '***release the resources
+            If Not destinationFile Is Nothing Then
+                destinationFile.Close()
+            End If
+        End Try
 
     End Sub
 

@@ -103,6 +103,19 @@ Public Class UpdaterTests
     End Sub
 
     <Fact>
+    Public Sub ArchiveCutShortAfterItsFirstEntryFailsToUnzip()
+        Dim sZip As String = Path.Combine(NewFolder(), "cut.zip")
+        MakeZip(sZip, "first.bin", "first", "second.bin", "second")
+        Dim bytes() As Byte = File.ReadAllBytes(sZip)
+        Dim second As Integer = Text.Encoding.ASCII.GetString(bytes).IndexOf("PK" & ChrW(3) & ChrW(4), 1)
+        File.WriteAllBytes(sZip, bytes.Take(second + 10).ToArray())
+
+        Using form As New TorleLix.Form1()
+            Assert.ThrowsAny(Of Exception)(Sub() form.ExtractArchiveNoFolders(sZip, sZip & "-out"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub FailedDownloadRaisesFailedAndNotComplete()
         Dim downloader As New TorleLix.WebFileDownloader()
         Dim failure As Exception = Nothing
