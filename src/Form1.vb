@@ -211,7 +211,9 @@ Public Class Form1
 
             '***keep going while there's a entry to look at
             Do Until zipEntry Is Nothing
-                If zipEntry.IsDirectory Then
+                If Array.IndexOf(zipEntry.Name.Split("/"c, "\"c), "..") <> -1 Then
+                    '***skip an entry whose name climbs out of ExtractDir
+                ElseIf zipEntry.IsDirectory Then
                     System.IO.Directory.CreateDirectory(ExtractDir & "\" & zipEntry.Name)
                 Else
                     'If the output directory doesn't exist then create it
@@ -277,8 +279,8 @@ Public Class Form1
             Do Until zipEntry Is Nothing
                 If zipEntry.IsDirectory = False Then
                     sFileName = zipEntry.Name
-                    If sFileName.IndexOf("/") <> -1 Then
-                        sFileName = sFileName.Substring(sFileName.LastIndexOf("/") + 1)
+                    If sFileName.IndexOfAny("/\".ToCharArray()) <> -1 Then
+                        sFileName = sFileName.Substring(sFileName.LastIndexOfAny("/\".ToCharArray()) + 1)
                     End If
                     '***setup the files
                     destinationFile = New System.IO.FileStream(ExtractDir & "\" & sFileName, System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.Write)

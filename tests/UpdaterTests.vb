@@ -34,11 +34,15 @@ Public Class UpdaterTests
     End Function
 
     ' Runs the updater on a works folder at version 100, its requests going to the update server stand-in
-    ' serving zips 100 and 101, each with a text file in a folder and another file
+    ' serving zips 100 and 101, each with a text file in a folder, another file and one named to climb out
     Private Shared Function RunUpdater(ByVal Prepare As Action(Of String)) As String
         Dim sZips As String = NewFolder()
+        Dim latin1 As Text.Encoding = Text.Encoding.GetEncoding(28591)
         For Each n As String In {"100", "101"}
-            MakeZip(Path.Combine(sZips, n & "-upgrade.zip"), "notes/readme" & n & ".txt", "notes " & n, "data/file.bin", "data " & n)
+            Dim sZip As String = Path.Combine(sZips, n & "-upgrade.zip")
+            MakeZip(sZip, "notes/readme" & n & ".txt", "notes " & n, "data/file.bin", "data " & n, "../climb.bin", "climb")
+            ' the zip writer turns \ into /, so the backslash is put back in the written name
+            File.WriteAllBytes(sZip, latin1.GetBytes(latin1.GetString(File.ReadAllBytes(sZip)).Replace("../climb", "..\climb")))
         Next
         Dim sWorks As String = NewFolder()
         File.WriteAllText(Path.Combine(sWorks, "version.dat"), "100")
@@ -63,7 +67,9 @@ Public Class UpdaterTests
             Dim sDir As String = Path.Combine(sUpdates, n & "-upgrade")
             Assert.Equal("notes " & n, File.ReadAllText(Path.Combine(sDir, "update.txt")))
             Assert.Equal("data " & n, File.ReadAllText(Path.Combine(sDir, "file.bin")))
+            Assert.True(File.Exists(Path.Combine(sDir, "climb.bin")))
         Next
+        Assert.False(File.Exists(Path.Combine(sUpdates, "climb.bin")))
         Assert.Empty(Directory.GetFiles(sUpdates, "*.zip"))
         Assert.Equal("101", File.ReadAllText(Path.Combine(sUpdates, "latest.dat")))
     End Sub
@@ -91,7 +97,7 @@ Public Class UpdaterTests
     <Fact>
     Public Sub ExtractArchiveKeepsEachEntryUnderItsFolder()
         Dim sDir As String = NewFolder()
-        MakeZip(Path.Combine(sDir, "a.zip"), "top.txt", "top", "docs/readme.txt", "read me", "docs/sub/deep.txt", "deep")
+        MakeZip(Path.Combine(sDir, "a.zip"), "top.txt", "top", "docs/readme.txt", "read me", "docs/sub/deep.txt", "deep", "../outside.txt", "outside")
 
         Using form As New TorleLix.Form1()
             form.ExtractArchive(Path.Combine(sDir, "a.zip"), Path.Combine(sDir, "out"))
@@ -100,6 +106,7 @@ Public Class UpdaterTests
         Assert.Equal("top", File.ReadAllText(Path.Combine(sDir, "out", "top.txt")))
         Assert.Equal("read me", File.ReadAllText(Path.Combine(sDir, "out", "docs", "readme.txt")))
         Assert.Equal("deep", File.ReadAllText(Path.Combine(sDir, "out", "docs", "sub", "deep.txt")))
+        Assert.False(File.Exists(Path.Combine(sDir, "outside.txt")))
     End Sub
 
     <Fact>
