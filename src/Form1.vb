@@ -222,7 +222,7 @@ Public Class Form1
                     End If
 
                     '***setup the files
-                    destinationFile = New System.IO.FileStream(ExtractDir & "\" & zipEntry.Name, System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.Write)
+                    destinationFile = New System.IO.FileStream(ExtractDir & "\" & zipEntry.Name, System.IO.FileMode.Create, System.IO.FileAccess.Write)
 
                     Dim buff(4096) As Byte
                     Dim bytes_read As Int32
@@ -283,7 +283,7 @@ Public Class Form1
                         sFileName = sFileName.Substring(sFileName.LastIndexOfAny("/\".ToCharArray()) + 1)
                     End If
                     '***setup the files
-                    destinationFile = New System.IO.FileStream(ExtractDir & "\" & sFileName, System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.Write)
+                    destinationFile = New System.IO.FileStream(ExtractDir & "\" & sFileName, System.IO.FileMode.Create, System.IO.FileAccess.Write)
 
                     Dim buff(4096) As Byte
                     Dim bytes_read As Int32
