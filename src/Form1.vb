@@ -390,6 +390,7 @@ Public Class Form1
             For i = 0 To sFiles.Length - 1
                 File.Delete(sFullPath & "\update.txt")
                 File.Move(sFiles(i), sFullPath & "\update.txt")
+                Exit For
             Next
         End If
     End Sub
