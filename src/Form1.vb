@@ -62,6 +62,7 @@ Public Class Form1
         Dim WorksVersion As Long
         Dim i As Integer
         Dim Conn As Boolean = False
+        Dim sErrInfo As String
 
         _Downloader = New WebFileDownloader()
 
@@ -92,7 +93,7 @@ Public Class Form1
                 DownloadUpdate(CInt(i))
             Next
             Try
-                Me.SaveTextToFile(LatestVersion, Me.CONST_EXTRACTPATH & "latest.dat", "")
+                If Not Me.SaveTextToFile(LatestVersion, Me.CONST_EXTRACTPATH & "latest.dat", sErrInfo) Then Throw New IOException(sErrInfo)
             Catch ex As Exception
                 MsgBox("Error Saving 'latest.dat', contact Support" + vbCrLf + vbCrLf + ex.Message, 48, "Error")
             End Try
@@ -344,7 +345,7 @@ Public Class Form1
     'SaveStringFile
     Public Function SaveTextToFile(ByVal strData As String, _
     ByVal FullPath As String, _
-    Optional ByVal ErrInfo As String = "") As Boolean
+    Optional ByRef ErrInfo As String = "") As Boolean
         Dim bAns As Boolean = False
         Dim objReader As StreamWriter
         Try
@@ -354,6 +355,8 @@ Public Class Form1
             bAns = True
         Catch Ex As Exception
             ErrInfo = Ex.Message
+        Finally
+            If Not objReader Is Nothing Then objReader.Close()
         End Try
         Return bAns
     End Function
