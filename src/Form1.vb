@@ -57,7 +57,7 @@ Public Class Form1
     Private Shared m_WorksDir As String
     Private Shared m_FileName As String
 
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Shown
+    Private Sub Form1_Shown(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Shown
         Dim LatestVersion As Long
         Dim WorksVersion As Long
         Dim i As Integer
