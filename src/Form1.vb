@@ -70,10 +70,10 @@ Public Class Form1
         System.Windows.Forms.Application.DoEvents()
 
         Status("Initialising Settings...")
-        CONST_EXTRACTPATH = m_WorksDir & "UPDATES\"
-        If Not Directory.Exists(CONST_EXTRACTPATH) Then
+        m_ExtractPath = m_WorksDir & "UPDATES\"
+        If Not Directory.Exists(m_ExtractPath) Then
             Me.Status("Updates directory doesn not exist, creating...")
-            Directory.CreateDirectory(CONST_EXTRACTPATH)
+            Directory.CreateDirectory(m_ExtractPath)
         End If
 
         Me.Status("Checking internet connection...")
@@ -93,7 +93,7 @@ Public Class Form1
                 DownloadUpdate(CInt(i))
             Next
             Try
-                If Not Me.SaveTextToFile(LatestVersion, Me.CONST_EXTRACTPATH & "latest.dat", sErrInfo) Then Throw New IOException(sErrInfo)
+                If Not Me.SaveTextToFile(LatestVersion, Me.m_ExtractPath & "latest.dat", sErrInfo) Then Throw New IOException(sErrInfo)
             Catch ex As Exception
                 MsgBox("Error Saving 'latest.dat', contact Support" + vbCrLf + vbCrLf + ex.Message, 48, "Error")
             End Try
@@ -148,7 +148,7 @@ Public Class Form1
 
     Public Sub DownloadUpdate(ByVal p_UpdateNo As Long)
         Dim DownloadFrom As String
-        If Me.FolderExists(CONST_EXTRACTPATH & CStr(p_UpdateNo) & "-upgrade") Then
+        If Me.FolderExists(m_ExtractPath & CStr(p_UpdateNo) & "-upgrade") Then
             Me.Status("Update " & CStr(p_UpdateNo) & " Already Downloaded.")
             Exit Sub
         End If
@@ -157,19 +157,19 @@ Public Class Form1
         m_FileName = GetFileNameFromURL(DownloadFrom)
 
         Me.Status("Downloading Update " & CStr(p_UpdateNo) & "...")
-        _Downloader.DownloadFileWithProgress(DownloadFrom, CONST_EXTRACTPATH & GetFileNameFromURL(DownloadFrom))
+        _Downloader.DownloadFileWithProgress(DownloadFrom, m_ExtractPath & GetFileNameFromURL(DownloadFrom))
 
         Me.Status("Unzipping Update " & CStr(p_UpdateNo) & "...")
         Try
-            Me.ExtractArchiveNoFolders(CONST_EXTRACTPATH & CStr(p_UpdateNo) & "-upgrade.zip", CONST_EXTRACTPATH & CStr(p_UpdateNo) & "-upgrade")
+            Me.ExtractArchiveNoFolders(m_ExtractPath & CStr(p_UpdateNo) & "-upgrade.zip", m_ExtractPath & CStr(p_UpdateNo) & "-upgrade")
         Catch ex As Exception
             MsgBox("Error Unzipping Update " & CStr(p_UpdateNo) & vbCrLf & vbCrLf & ex.Message, 48, "Error")
-            If Me.FolderExists(CONST_EXTRACTPATH & CStr(p_UpdateNo) & "-upgrade") Then Directory.Delete(CONST_EXTRACTPATH & CStr(p_UpdateNo) & "-upgrade", True)
+            If Me.FolderExists(m_ExtractPath & CStr(p_UpdateNo) & "-upgrade") Then Directory.Delete(m_ExtractPath & CStr(p_UpdateNo) & "-upgrade", True)
             Exit Sub
         End Try
 
         Me.Status("Removing zip file...")
-        File.Delete(CONST_EXTRACTPATH & CStr(p_UpdateNo) & "-upgrade.zip")
+        File.Delete(m_ExtractPath & CStr(p_UpdateNo) & "-upgrade.zip")
 
         Me.RenameAllTextFiles(p_UpdateNo)
 
@@ -371,15 +371,15 @@ Public Class Form1
         Application.Exit()
     End Sub
 
-    Private CONST_EXTRACTPATH As String
+    Private m_ExtractPath As String
 
     Private Function GetLatestVersion() As Long
         Dim DownloadFrom As String
         Dim sFileContents As String
         DownloadFrom = "http://www.vendor.example/updates/version.asp"
-        _Downloader.DownloadFileWithProgress(DownloadFrom, CONST_EXTRACTPATH & GetFileNameFromURL(DownloadFrom))
-        sFileContents = Me.GetFileContents(CONST_EXTRACTPATH & GetFileNameFromURL(DownloadFrom))
-        File.Delete(CONST_EXTRACTPATH & GetFileNameFromURL(DownloadFrom))
+        _Downloader.DownloadFileWithProgress(DownloadFrom, m_ExtractPath & GetFileNameFromURL(DownloadFrom))
+        sFileContents = Me.GetFileContents(m_ExtractPath & GetFileNameFromURL(DownloadFrom))
+        File.Delete(m_ExtractPath & GetFileNameFromURL(DownloadFrom))
         Return CLng(Val(sFileContents))
     End Function
 
@@ -387,7 +387,7 @@ Public Class Form1
         Dim sFiles() As String
         Dim sFullPath As String
         Dim i As Long
-        sFullPath = CONST_EXTRACTPATH & CStr(p_UpdateNo) & "-upgrade"
+        sFullPath = m_ExtractPath & CStr(p_UpdateNo) & "-upgrade"
         sFiles = System.IO.Directory.GetFiles(sFullPath, "*.txt")
         If Not File.Exists(sFullPath & "\update.txt") Then
             For i = 0 To sFiles.Length - 1
