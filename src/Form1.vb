@@ -347,16 +347,16 @@ Public Class Form1
     ByVal FullPath As String, _
     Optional ByRef ErrInfo As String = "") As Boolean
         Dim bAns As Boolean = False
-        Dim objReader As StreamWriter
+        Dim objWriter As StreamWriter
         Try
-            objReader = New StreamWriter(FullPath)
-            objReader.Write(strData)
-            objReader.Close()
+            objWriter = New StreamWriter(FullPath)
+            objWriter.Write(strData)
+            objWriter.Close()
             bAns = True
         Catch Ex As Exception
             ErrInfo = Ex.Message
         Finally
-            If Not objReader Is Nothing Then objReader.Close()
+            If Not objWriter Is Nothing Then objWriter.Close()
         End Try
         Return bAns
     End Function
