@@ -90,7 +90,7 @@ Public Class Form1
                 Exit Sub
             End If
             For i = WorksVersion To CInt(LatestVersion)
-                DownloadUpdate(CInt(i))
+                DownloadUpdate(i)
             Next
             Try
                 If Not Me.SaveTextToFile(LatestVersion, Me.m_ExtractPath & "latest.dat", sErrInfo) Then Throw New IOException(sErrInfo)
@@ -200,8 +200,6 @@ Public Class Form1
         Dim zipEntry As ZipEntry
 
         '***get the archive to be unzipped
-        Dim recurse As Integer = 1
-
         zipInFile = New ZipInputStream(New FileStream(zipFilename, FileMode.Open, FileAccess.Read))
 
         Try
@@ -267,8 +265,6 @@ Public Class Form1
         Dim zipEntry As ZipEntry
 
         '***get the archive to be unzipped
-        Dim recurse As Integer = 1
-
         zipInFile = New ZipInputStream(New FileStream(zipFilename, FileMode.Open, FileAccess.Read))
 
         Try
