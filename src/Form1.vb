@@ -95,7 +95,7 @@ Public Class Form1
             Try
                 If Not Me.SaveTextToFile(LatestVersion, Me.m_ExtractPath & "latest.dat", sErrInfo) Then Throw New IOException(sErrInfo)
             Catch ex As Exception
-                MsgBox("Error Saving 'latest.dat', contact Support" + vbCrLf + vbCrLf + ex.Message, 48, "Error")
+                MsgBox("Error Saving 'latest.dat', contact Support" + vbCrLf + vbCrLf + ex.Message, vbExclamation, "Error")
             End Try
         Else
             Me.Status("Internet Connection Not Available.")
@@ -163,7 +163,7 @@ Public Class Form1
         Try
             Me.ExtractArchiveNoFolders(m_ExtractPath & CStr(p_UpdateNo) & "-upgrade.zip", m_ExtractPath & CStr(p_UpdateNo) & "-upgrade")
         Catch ex As Exception
-            MsgBox("Error Unzipping Update " & CStr(p_UpdateNo) & vbCrLf & vbCrLf & ex.Message, 48, "Error")
+            MsgBox("Error Unzipping Update " & CStr(p_UpdateNo) & vbCrLf & vbCrLf & ex.Message, vbExclamation, "Error")
             If Me.FolderExists(m_ExtractPath & CStr(p_UpdateNo) & "-upgrade") Then Directory.Delete(m_ExtractPath & CStr(p_UpdateNo) & "-upgrade", True)
             Exit Sub
         End Try
