@@ -338,7 +338,7 @@ Public Class Form1
         End Try
     End Function
 
-    'SaveStringFile
+    ' SaveTextToFile
     Public Function SaveTextToFile(ByVal strData As String, _
     ByVal FullPath As String, _
     Optional ByRef ErrInfo As String = "") As Boolean
