@@ -15,18 +15,18 @@ Public Class WebFileDownloader
             Using response As WebResponse = WebRequest.Create(URL).GetResponse()
                 RaiseEvent FileDownloadSizeObtained(response.ContentLength)
 
-                Using sChunks As Stream = response.GetResponseStream(), _
+                Using responseStream As Stream = response.GetResponseStream(), _
                       destinationFile As New FileStream(Location, FileMode.Create, FileAccess.Write)
                     Dim buff(4096) As Byte
                     Dim bytes_read As Int32
                     Dim total_read As Long = 0
 
-                    bytes_read = sChunks.Read(buff, 0, 4096)
+                    bytes_read = responseStream.Read(buff, 0, 4096)
                     While bytes_read > 0
                         destinationFile.Write(buff, 0, bytes_read)
                         total_read += bytes_read
                         RaiseEvent AmountDownloadedChanged(total_read)
-                        bytes_read = sChunks.Read(buff, 0, 4096)
+                        bytes_read = responseStream.Read(buff, 0, 4096)
                     End While
                 End Using
             End Using
